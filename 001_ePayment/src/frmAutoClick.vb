@@ -14,7 +14,7 @@ Public Class frmAutoClick
         pIE1.Name = "pIE1"
 
         ' This Sets the  page to the challan deposit page
-        pIE1.Navigate(New System.Uri("https://onlineservices.tin.nsdl.com/etaxnew/tdsnontds.jsp"))
+        pIE1.Navigate(New System.Uri(If(System.Configuration.ConfigurationManager.AppSettings("TinPortal"), "https://onlineservices.tin.nsdl.com") & "/etaxnew/tdsnontds.jsp"))
 
         pIE1.Height = Form1.Height
         pIE1.Width = Form1.Width

@@ -52,7 +52,7 @@ Private Sub AutoClick()
             ' never see a completed page.
             pIE1 = WebBrowser1
             pIE1.Name = "pIE1"
-            pIE1.Navigate(New Uri("https://onlineservices.tin.egov-nsdl.com/etaxnew/tdsnontds.jsp"))
+            pIE1.Navigate(New Uri(If(System.Configuration.ConfigurationManager.AppSettings("EPaymentPortal"), "https://onlineservices.tin.egov-nsdl.com") & "/etaxnew/tdsnontds.jsp"))
             pIE1.Height = Me.Height
             pIE1.Width = Me.Width
             pIE1.Location = New System.Drawing.Point(0, 0)

@@ -19,6 +19,10 @@ Public Class ClsTAN
     Dim blnLogin As Boolean
     Dim strHtmlVal As String
     Dim DocComplete As Boolean
+    ' Base address of the TIN portal, from the .config of the program that uses this library.
+    Private Shared Function TinPortal() As String
+        Return If(System.Configuration.ConfigurationManager.AppSettings("TinPortal"), "https://onlineservices.tin.nsdl.com")
+    End Function
     Public Sub procEncrypt(ByVal strPath As String, ByVal strVal As String)
 
     End Sub
@@ -74,7 +78,7 @@ Public Class ClsTAN
             Dim aTan As Object
             Dim client As New WebClient()
             Dim postReqs As String
-            Dim postData As String = "https://onlineservices.tin.nsdl.com/TIN/checkTan.do?"
+            Dim postData As String = TinPortal() & "/TIN/checkTan.do?"
             postReqs = ("TAN=" + strTAN)
             strLs = ""
             Try
@@ -396,7 +400,7 @@ Public Class ClsTAN
         Try
             pIE1 = New WebBrowser
             AddHandler pIE1.DocumentCompleted, AddressOf Tmp
-            pIE1.Navigate("https://onlineservices.tin.nsdl.com/TIN/JSP/security/TanLogin.jsp", False)
+            pIE1.Navigate(TinPortal() & "/TIN/JSP/security/TanLogin.jsp", False)
             Do Until DocComplete = True
                 Application.DoEvents()
             Loop
@@ -457,7 +461,7 @@ Public Class ClsTAN
                                 Dim strLogOff As Long = InStr(ctr, pIEdoc.documentElement.outerHTML, "','")
                                 Dim strLogOffCode As String = Mid(pIEdoc.documentElement.outerHTML, ctr, strLogOff - ctr)
                                 If IsNumeric(strLogOffCode) Then
-                                    pIE1.Navigate("https://onlineservices.tin.nsdl.com/TIN/Log-Off.do?ID=" & strLogOffCode)
+                                    pIE1.Navigate(TinPortal() & "/TIN/Log-Off.do?ID=" & strLogOffCode)
                                     Application.DoEvents()
                                     Threading.Thread.Sleep(2000)
                                 End If
@@ -502,7 +506,7 @@ Public Class ClsTAN
         Try
             pIE1 = New WebBrowser
             AddHandler pIE1.DocumentCompleted, AddressOf Tmp
-            pIE1.Navigate("https://onlineservices.tin.nsdl.com/TIN/JSP/security/TanLogin.jsp", False)
+            pIE1.Navigate(TinPortal() & "/TIN/JSP/security/TanLogin.jsp", False)
 
             Do Until DocComplete = True
                 Application.DoEvents()
@@ -571,7 +575,7 @@ Public Class ClsTAN
                             strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
                             'End Quarterly Statement for submission menu
                             '==============================
-                            pIE1.Navigate("https://onlineservices.tin.nsdl.com/TIN/CommonKYC.do?ID=" & strString & strEndMenu, False)
+                            pIE1.Navigate(TinPortal() & "/TIN/CommonKYC.do?ID=" & strString & strEndMenu, False)
                             Do Until DocComplete = True
                                 Application.DoEvents()
                                 'Continue Page
@@ -720,7 +724,7 @@ Public Class ClsTAN
                             strMenu = InStr(ctr, strHtmlVal, "','")
                             strString = Mid(strHtmlVal, ctr, strMenu - ctr)
                             If IsNumeric(strString) Then
-                                pIE1.Navigate("https://onlineservices.tin.nsdl.com/TIN/Log-Off.do?ID=" & strString)
+                                pIE1.Navigate(TinPortal() & "/TIN/Log-Off.do?ID=" & strString)
                                 Do Until DocComplete = True
                                     Application.DoEvents()
                                     'Continue Page
@@ -775,7 +779,7 @@ Public Class ClsTAN
         Try
             pIE1 = New WebBrowser
             AddHandler pIE1.DocumentCompleted, AddressOf Tmp
-            pIE1.Navigate("https://onlineservices.tin.nsdl.com/TIN/JSP/security/TanLogin.jsp", False)
+            pIE1.Navigate(TinPortal() & "/TIN/JSP/security/TanLogin.jsp", False)
 
             Do Until DocComplete = True
                 Application.DoEvents()
@@ -844,7 +848,7 @@ Public Class ClsTAN
                             strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
                             'End Quarterly Statement for submission menu
                             '==============================
-                            pIE1.Navigate("https://onlineservices.tin.nsdl.com/TIN/CommonKYC.do?ID=" & strString & strEndMenu, False)
+                            pIE1.Navigate(TinPortal() & "/TIN/CommonKYC.do?ID=" & strString & strEndMenu, False)
                             Do Until DocComplete = True
                                 Application.DoEvents()
                                 'Continue Page
@@ -994,7 +998,7 @@ Public Class ClsTAN
                             strMenu = InStr(ctr, strHtmlVal, "','")
                             strString = Mid(strHtmlVal, ctr, strMenu - ctr)
                             If IsNumeric(strString) Then
-                                pIE1.Navigate("https://onlineservices.tin.nsdl.com/TIN/Log-Off.do?ID=" & strString)
+                                pIE1.Navigate(TinPortal() & "/TIN/Log-Off.do?ID=" & strString)
                                 Do Until DocComplete = True
                                     Application.DoEvents()
                                     'Continue Page
@@ -1044,7 +1048,7 @@ Public Class ClsTAN
         Dim oResponse As Net.WebResponse
 
         ' To validate internet connection
-        Dim oUri As New System.Uri("https://onlineservices.tin.nsdl.com/TIN/JSP/security/TanLogin.jsp")
+        Dim oUri As New System.Uri(TinPortal() & "/TIN/JSP/security/TanLogin.jsp")
 
         oRequest = System.Net.WebRequest.Create(oUri)
         Try

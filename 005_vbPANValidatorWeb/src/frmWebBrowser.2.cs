@@ -13,7 +13,7 @@ namespace vbPANValidatorWeb
             try
             {
                 Ping myPing = new Ping();
-                string host = "www.google.com";
+                string host = System.Configuration.ConfigurationManager.AppSettings["InternetCheckHost"] ?? "www.google.com";
                 int timeOut = 5000;
                 PingReply reply = null;
                 reply = myPing.Send(host, timeOut);
