@@ -9,7 +9,7 @@ namespace vbPANValidatorWeb
     public partial class frmWebBrowser : Form
     {
         int RegistrationType = 0;
-        public HTMLDocument pIEdoc = (HTMLDocument)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("25336920-03F9-11CF-8FD0-00AA00686F13")));
+        public HTMLDocument pIEdoc;
         int pFld = 0;
         int pFrm = 0;
         public bool DocComplete;
@@ -35,8 +35,45 @@ namespace vbPANValidatorWeb
 
         public void WebPageLoad()
         {
-            webBrowser1.Navigate(new Uri("https://www1.incometaxindiaefiling.gov.in/e-FilingGS/Registration/RegistrationHome.html?lang=eng"));
+            webBrowser1.Navigate(new Uri((System.Configuration.ConfigurationManager.AppSettings["EFilingPortal"] ?? "https://www1.incometaxindiaefiling.gov.in") + "/e-FilingGS/Registration/RegistrationHome.html?lang=eng"));
             webBrowser1.ScriptErrorsSuppressed = true;
+        }
+
+        /// <summary>
+        /// Checks one PAN on the e-filing registration page: 1 when the portal finds it valid, 0
+        /// when not, 2 when the "Y" flag asks for the internet check and that check fails.
+        /// </summary>
+        public int PanValidation(string panNumber, string isCheckInternetConnection)
+        {
+            if (isCheckInternetConnection == "Y" && !CheckForInternetConnection())
+                return 2;
+            DocComplete = false;
+            WebPageLoad();
+            while (!DocComplete)
+                Application.DoEvents();
+            pIEdoc = (HTMLDocument)webBrowser1.Document.DomDocument;
+            dynamic forms = pIEdoc.forms;
+            for (pFrm = 0; pFrm < forms.length; pFrm++)
+            {
+                dynamic frm = forms[pFrm];
+                for (pFld = 0; pFld < frm.length; pFld++)
+                {
+                    dynamic fld = frm[pFld];
+                    if (fld.type == "select-one")
+                        fld.selectedIndex = RegistrationType;
+                    else if (fld.type == "text")
+                        fld.value = panNumber;
+                    else if (fld.type == "submit")
+                    {
+                        DocComplete = false;
+                        fld.click();
+                        while (!DocComplete)
+                            Application.DoEvents();
+                        return pIEdoc.documentElement.outerHTML.Contains("PAN Status: Valid") ? 1 : 0;
+                    }
+                }
+            }
+            return 0;
         }
 
         /// <summary>
