@@ -1,4 +1,5 @@
 using System;
+using System.Data.SqlClient;
 using System.Diagnostics;
 using System.IO;
 using System.Net.Sockets;
@@ -68,6 +69,24 @@ namespace CsTests
             foreach (string statement in statements)
                 new JetCommand(statement, con).ExecuteNonQuery();
             con.Close();
+        }
+
+        /// <summary>Makes a database on the SQL Server stand-in and runs the statements in it.</summary>
+        public static void MakeSqlDb(string name, params string[] statements)
+        {
+            StartSqlServer();
+            string login = "user id=sa;Password=Sql#Pwd1;data source=127.0.0.1," + SqlPort + ";initial catalog=";
+            using (var master = new SqlConnection(login + "master"))
+            {
+                master.Open();
+                new SqlCommand("create database " + name, master).ExecuteNonQuery();
+            }
+            using (var con = new SqlConnection(login + name))
+            {
+                con.Open();
+                foreach (string statement in statements)
+                    new SqlCommand(statement, con).ExecuteNonQuery();
+            }
         }
 
         /// <summary>A fresh folder holding a copy of the part's built program.</summary>

@@ -1,5 +1,4 @@
 using System;
-using System.Data.SqlClient;
 using System.IO;
 using NPOI.HSSF.UserModel;
 using NPOI.SS.UserModel;
@@ -57,6 +56,28 @@ namespace CsTests
             AssertBlock(book.GetSheet("26Q"), 6, new[] { "0510308", "1", "3000", "1" }, "2024-04-07", "AAAPA1234A", "1000", "BBBPB2345B", "2000");
             AssertBlock(book.GetSheet("24Q"), 40, new[] { "0510310", "3", "5000", "1" }, "2025-01-07", "AAAPA1234A", "5000");
             AssertBlock(book.GetSheet("24Q"), 6, new[] { "", "", "", "" }, null);
+        }
+
+        [Fact]
+        public void SqlServerExportOfATcsDatabaseWritesTheTcsWorkbook()
+        {
+            string dir = Stands.CopyProgram("004_TracesConsoReport", "sql");
+            Stands.MakeSqlDb("TCSD2425",
+                "create table etdsFile([Quarter] Varchar(2), FormNo Varchar(5), PRNNo Varchar(15), RDate Datetime)",
+                "create table challan(ChallanNo Varchar(10), [Quarter] Varchar(2), BSRCode Varchar(7), ChallanDate Datetime, TotalTaxDeposited numeric, eTdsLineNo numeric, BankChlnNo Varchar(10))",
+                "create table Transactions(ChallanNo Varchar(10), tdscode Varchar(5), Deducteecode Varchar(10), totaltds numeric)",
+                "create table tdscode(tdscode Varchar(5), eformno Varchar(5))",
+                "create table DeducteeMaster(Deducteecode Varchar(10), pan Varchar(10))",
+                "insert into etdsFile values('Q2', '27Q', '323456789012345', '2024-10-15')",
+                "insert into tdscode values('195', '27Q')",
+                "insert into challan values('C1', 'Q2', '0510308', '2024-07-07', 4000, 7, '00011')",
+                "insert into challan values('C2', 'Q2', '0510309', '2024-08-07', 900, 8, '00012')",
+                "insert into Transactions values('C1', '195', 'D1', 1500)", "insert into Transactions values('C1', '195', 'D2', 2500)",
+                "insert into Transactions values('C2', '195', 'D2', 900)",
+                "insert into DeducteeMaster values('D1', 'AAAPA1234A')", "insert into DeducteeMaster values('D2', 'BBBPB2345B')");
+            Assert.True(Stands.RunUntilMessage(Path.Combine(dir, "TracesConsoReport.exe"), "\"SQL~TCSD2425~127.0.0.1," + Stands.SqlPort + "~SQL~sa~Sql#Pwd1~2024-25~MUMA12345B~tcs\"", Caption));
+            var book = Open(Path.Combine(dir, "MUMA12345B_2024-25_TCS_TracesConso.xls"));
+            AssertBlock(book.GetSheet("27Q"), 18, new[] { "0510308", "00011", "4000", "7" }, "2024-07-07", "AAAPA1234A", "1500", "BBBPB2345B", "2500");
         }
 
         [Fact]
