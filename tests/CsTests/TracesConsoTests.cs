@@ -59,6 +59,26 @@ namespace CsTests
         }
 
         [Fact]
+        public void SaltdsExportTakesTheScrollWithMostDeductions()
+        {
+            string dir = Stands.CopyProgram("004_TracesConsoReport", "saltds");
+            Stands.MakeAccessDb(Path.Combine(dir, "SAL.mdb"),
+                "create table eTdsTotals(Quarter Text(2), FormNo Text(5), RRRNo Text(15), RRRDate Datetime)",
+                "create table challan(ScrollNo Text(10), ChallanNo Text(10), Quarter Text(2), BSRCode Text(7), PayDate Datetime, chlnamt number)",
+                "create table Deduction(ChallanNo Text(10), Ecode Text(10), tdsamt number, CDSrNo number)",
+                "create table Employee(Ecode Text(10), pan Text(10))",
+                "insert into eTdsTotals values('Q1', '24Q', '123456789012345', #07/15/2024#)",
+                "insert into challan values('S1', 'C1', 'Q1', '0510308', #04/07/2024#, 9000)",
+                "insert into challan values('S2', 'C2', 'Q1', '0510309', #05/07/2024#, 500)",
+                "insert into Deduction values('C1', 'E1', 4000, 1)", "insert into Deduction values('C1', 'E2', 5000, 2)",
+                "insert into Deduction values('C2', 'E1', 500, 1)",
+                "insert into Employee values('E1', 'AAAPA1234A')", "insert into Employee values('E2', 'BBBPB2345B')");
+            Assert.True(Stands.RunUntilMessage(Path.Combine(dir, "TracesConsoReport.exe"), "\"ACCESS~SAL.mdb~~~~~2024-25~MUMA12345B~saltds\"", Caption));
+            var book = Open(Path.Combine(dir, "MUMA12345B_2024-25_TracesConso.xls"));
+            AssertBlock(book.GetSheet("24Q"), 6, new[] { "0510308", "S1", "9000", "1" }, "2024-04-07", "AAAPA1234A", "4000", "BBBPB2345B", "5000");
+        }
+
+        [Fact]
         public void SqlServerExportOfATcsDatabaseWritesTheTcsWorkbook()
         {
             string dir = Stands.CopyProgram("004_TracesConsoReport", "sql");
