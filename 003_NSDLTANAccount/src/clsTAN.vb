@@ -397,6 +397,7 @@ Public Class ClsTAN
     End Sub
     Public Function procTANValidation(ByVal txtTanNo As TextBox, ByVal txtUserName As TextBox, ByVal txtPwd As TextBox, ByVal lblPlsWait As Label, ByVal frmName As Form) As Boolean
         frmName.Cursor = Cursors.WaitCursor
+        blnLogin = False
         Try
             pIE1 = New WebBrowser
             AddHandler pIE1.DocumentCompleted, AddressOf Tmp

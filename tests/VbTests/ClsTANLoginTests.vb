@@ -3,12 +3,10 @@ Imports System.Text.RegularExpressions
 Imports NSDLTANAccount
 
 Public Class ClsTANLoginTests
-    Private Shared Function Box(text As String) As TextBox
-        Return New TextBox With {.Text = text}
-    End Function
+    Private ReadOnly validator As New ClsTAN
 
-    Private Shared Function Validate(user As TextBox, password As String) As Boolean
-        Return New ClsTAN().procTANValidation(Box(Stands.Tan), user, Box(password), New Label, New Form)
+    Private Function Validate(user As TextBox, password As String) As Boolean
+        Return validator.procTANValidation(Box(Stands.Tan), user, Box(password), New Label, New Form)
     End Function
 
     <Fact>

@@ -66,6 +66,10 @@ Module Stands
         con.Close()
     End Sub
 
+    Public Function Box(text As String) As TextBox
+        Return New TextBox With {.Text = text}
+    End Function
+
     ''' <summary>The tables that ClsTAN's challan queries read: challan 1 has three deductees.</summary>
     Public ReadOnly ChallanTables As String() = {
         "create table challan(Challan Text(10), period Text(10), BSRCode Text(7), chlndt Datetime, amtpaid number, Quarter Text(2))",
