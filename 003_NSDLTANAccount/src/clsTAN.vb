@@ -438,6 +438,7 @@ Public Class ClsTAN
                                 Application.DoEvents()
                                 'Continue Page
                             Loop
+                            pIEdoc = pIE1.Document.DomDocument
                             strHtmlVal = ""
                             Application.DoEvents()
                             Dim ctr As Integer = IIf(InStr(1, pIEdoc.documentElement.outerHTML, "/Log-Off.do?ID=") > 0, InStr(1, pIEdoc.documentElement.outerHTML, "/Log-Off.do?ID=") + 15, 0)
@@ -549,6 +550,7 @@ Public Class ClsTAN
                                 'Continue Page
                             Loop
                             DocComplete = False
+                            pIEdoc = pIE1.Document.DomDocument
 
                             strHtmlVal = ""
                             Dim strString As String = ""
@@ -584,6 +586,7 @@ Public Class ClsTAN
                             DocComplete = False
                             pIEdoc = Nothing
                             pIEdoc = pIE1.Document.DomDocument
+                            pfrm = FormIndex(pIEdoc, "commonKYCValidateStatement", pfrm)
                             For pFldStmt As Object = 0 To pIEdoc.forms.item(pfrm).length - 1
                                 If pIEdoc.forms.item(pfrm).Name = "commonKYCValidateStatement" Then
                                     If pIEdoc.forms.item(pfrm)(pFldStmt).Type <> "hidden" Then
@@ -618,6 +621,8 @@ Public Class ClsTAN
 
                                 End If
                             Next
+                            pIEdoc = pIE1.Document.DomDocument
+                            pfrm = FormIndex(pIEdoc, "commonKYCForm", pfrm)
                             For pFldKyc As Object = 0 To pIEdoc.forms.item(pfrm).length - 1
                                 If pIEdoc.forms.item(pfrm).Name = "commonKYCForm" Then
                                     If pIEdoc.forms.item(pfrm)(pFldKyc).Type <> "hidden" Then
@@ -658,6 +663,7 @@ Public Class ClsTAN
                                 End If
                             Next
                             Threading.Thread.Sleep(2000)
+                            pIEdoc = pIE1.Document.DomDocument
                             strHtmlVal = pIEdoc.documentElement.outerHTML
 
 
@@ -665,6 +671,7 @@ Public Class ClsTAN
                             strMenu = InStr(ctr, UCase(pIEdoc.documentElement.outerHTML), UCase(".<br>"))
                             strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
                             If ctr = 0 Or ctr = 57 Then
+                                pfrm = FormIndex(pIEdoc, "commonKYCRequestForm", pfrm)
                                 For pFldReq As Object = 0 To pIEdoc.forms.item(pfrm).length - 1
                                     If pIEdoc.forms.item(pfrm).Name = "commonKYCRequestForm" Then
                                         If pIEdoc.forms.item(pfrm)(pFldReq).Type <> "hidden" Then
@@ -679,6 +686,7 @@ Public Class ClsTAN
                                         End If
                                     End If
                                 Next
+                                pIEdoc = pIE1.Document.DomDocument
                                 ctr = InStr(1, pIEdoc.documentElement.outerHTML, " has been generated successfully vide reference no. ") + 52
                                 strMenu = InStr(ctr, pIEdoc.documentElement.outerHTML, ".")
                                 strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
@@ -822,6 +830,7 @@ Public Class ClsTAN
                                 'Continue Page
                             Loop
                             DocComplete = False
+                            pIEdoc = pIE1.Document.DomDocument
 
                             strHtmlVal = ""
                             Dim strString As String = ""
@@ -857,6 +866,7 @@ Public Class ClsTAN
                             DocComplete = False
                             pIEdoc = Nothing
                             pIEdoc = pIE1.Document.DomDocument
+                            pfrm = FormIndex(pIEdoc, "commonKYCValidateStatement", pfrm)
                             For pFldStmt As Object = 0 To pIEdoc.forms.item(pfrm).length - 1
                                 If pIEdoc.forms.item(pfrm).Name = "commonKYCValidateStatement" Then
                                     If pIEdoc.forms.item(pfrm)(pFldStmt).Type <> "hidden" Then
@@ -892,6 +902,8 @@ Public Class ClsTAN
                                 End If
                             Next
 
+                            pIEdoc = pIE1.Document.DomDocument
+                            pfrm = FormIndex(pIEdoc, "commonKYCForm", pfrm)
                             For pFldKyc As Object = 0 To pIEdoc.forms.item(pfrm).length - 1
                                 If pIEdoc.forms.item(pfrm).Name = "commonKYCForm" Then
                                     If pIEdoc.forms.item(pfrm)(pFldKyc).Type <> "hidden" Then
@@ -932,6 +944,7 @@ Public Class ClsTAN
                                 End If
                             Next
                             Threading.Thread.Sleep(2000)
+                            pIEdoc = pIE1.Document.DomDocument
                             strHtmlVal = pIEdoc.documentElement.outerHTML
 
 
@@ -939,6 +952,7 @@ Public Class ClsTAN
                             strMenu = InStr(ctr, UCase(pIEdoc.documentElement.outerHTML), UCase(".<br>"))
                             strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
                             If ctr = 0 Or ctr = 57 Then
+                                pfrm = FormIndex(pIEdoc, "commonKYCRequestForm", pfrm)
                                 For pFldReq As Object = 0 To pIEdoc.forms.item(pfrm).length - 1
                                     If pIEdoc.forms.item(pfrm).Name = "commonKYCRequestForm" Then
                                         If pIEdoc.forms.item(pfrm)(pFldReq).Type <> "hidden" Then
@@ -953,6 +967,7 @@ Public Class ClsTAN
                                         End If
                                     End If
                                 Next
+                                pIEdoc = pIE1.Document.DomDocument
                                 ctr = InStr(1, pIEdoc.documentElement.outerHTML, " has been generated successfully vide reference no. ") + 52
                                 strMenu = InStr(ctr, pIEdoc.documentElement.outerHTML, ".")
                                 strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
@@ -1043,6 +1058,13 @@ Public Class ClsTAN
         pIE1 = Nothing
         Return blnLogin
 
+    End Function
+    ' Index of the form named strName in the document; intDefault when it has no such form.
+    Private Shared Function FormIndex(ByVal doc As Object, ByVal strName As String, ByVal intDefault As Integer) As Integer
+        For i As Integer = 0 To doc.forms.length - 1
+            If doc.forms.item(i).Name = strName Then Return i
+        Next
+        Return intDefault
     End Function
     Public Shared Function CheckInternetConnection() As Boolean
         Dim oRequest As Net.WebRequest

@@ -347,9 +347,12 @@ namespace Portal
                 .Where(a => a.Length == 3).Select(a => new[] { a[0].ToUpperInvariant(), a[1], a[2] }).ToList();
         }
 
+        // The login page holds a search form ahead of the login form, so a caller finds the login
+        // form by its name and the later pages' forms anew.
         private static string LoginForm()
         {
-            return "<form name=\"logonForm\" method=\"post\" action=\"" + Tin + "Login.do\">User ID: " + Input("text", "userid")
+            return "<form name=\"searchForm\">Search: " + Input("text", "searchText") + "<input type=\"submit\" value=\"Go\"></form>"
+                + "<form name=\"logonForm\" method=\"post\" action=\"" + Tin + "Login.do\">User ID: " + Input("text", "userid")
                 + "TAN: " + Input("text", "tan") + "Password: " + Input("password", "password") + "<input type=\"submit\" value=\"Login\"></form>";
         }
 
