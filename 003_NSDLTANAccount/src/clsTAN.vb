@@ -311,7 +311,21 @@ Public Class ClsTAN
                 Catch exp As Exception
 
                 End Try
+            ElseIf ex.Message.Contains("There is already an object named 'RequestDetail'") Then
+                Try
+                    Dim objcmd As New SqlCommand("Alter Table RequestDetail Add RequestNo1 Varchar(25)", conSQL)
+                    If conSQL.State = ConnectionState.Open Then conSQL.Close()
+                    conSQL.Open()
+                    objcmd.ExecuteNonQuery()
+                    conSQL.Close()
+                Catch exp As Exception
+
+                End Try
+            Else
+                ErrHandler(ex)
             End If
+            If ConAccess IsNot Nothing AndAlso ConAccess.State = ConnectionState.Open Then ConAccess.Close()
+            If conSQL IsNot Nothing AndAlso conSQL.State = ConnectionState.Open Then conSQL.Close()
         End Try
     End Sub
     Public Function GetPRN(ByVal strConn As String, ByVal formno As String, ByVal qrt As String) As String
@@ -500,7 +514,6 @@ Public Class ClsTAN
     End Function
     Public Function procSubmit(ByVal txtTanNo As TextBox, ByVal txtUserName As TextBox, ByVal txtPwd As TextBox, ByVal lblPlsWait As Label, ByVal frmName As Form, ByVal txtPRN As TextBox, ByVal txtFormNo As TextBox, ByVal txtQuarter As TextBox, ByVal txtBsrCode As TextBox, ByVal cmbChallnSrno As String, ByVal txtDateofDeposit As TextBox, ByVal txtChallamt As TextBox, ByVal txtPan1 As TextBox, ByVal txtPan2 As TextBox, ByVal txtPan3 As TextBox, ByVal txtDedAmt1 As TextBox, ByVal txtDedAmt2 As TextBox, ByVal txtDedAmt3 As TextBox, ByVal strStartMenu As String, ByVal strEndMenu As String, ByVal strYear As String, ByVal intType As Integer) As Boolean
         frmName.Cursor = Cursors.WaitCursor
-        Dim strSQL As String = ""
         Dim pIE1 As New WebBrowser
         Dim pIEdoc As MSHTML.HTMLDocument
         Dim blnLogin As Boolean
@@ -707,25 +720,26 @@ Public Class ClsTAN
                                 MsgBox("Your Session Has Expired.Please Login Again.", MsgBoxStyle.Critical)
                                 Exit Try
                             End If
-                            If Val(strString) > 0 Then
-                                If UCase(strDBType) = "ACCESS" Then
-                                    strSQL = "#"
-                                Else
-                                    strSQL = "'"
-                                End If
-                            End If
                             Dim strInsert As String = "insert into RequestDetail(RequestType,FormNo,Quarter,RequestNo1,RequestDt) " & _
-                                     "Values(" & intType & ",@FormNo,@Quarter,@RequestNo1," & strSQL & "" & FormatDateTime(Date.Now, DateFormat.GeneralDate) & "" & strSQL & ")"
+                                     "Values(" & intType & ",@FormNo,@Quarter,@RequestNo1,@RequestDt)"
                             If UCase(strDBType) = "ACCESS" Then
                                 Dim objCmd As New OleDbCommand(strInsert, ConAccess)
                                 objCmd.Parameters.AddWithValue("@FormNo", txtFormNo.Text)
                                 objCmd.Parameters.AddWithValue("@Quarter", txtQuarter.Text)
                                 objCmd.Parameters.AddWithValue("@RequestNo1", strString)
+                                objCmd.Parameters.AddWithValue("@RequestDt", Date.Now)
                                 ConAccess.Open()
                                 objCmd.ExecuteNonQuery()
                                 ConAccess.Close()
                             Else
                                 Dim objCmd As New SqlCommand(strInsert, conSQL)
+                                objCmd.Parameters.AddWithValue("@FormNo", txtFormNo.Text)
+                                objCmd.Parameters.AddWithValue("@Quarter", txtQuarter.Text)
+                                objCmd.Parameters.AddWithValue("@RequestNo1", strString)
+                                objCmd.Parameters.AddWithValue("@RequestDt", Date.Now)
+                                conSQL.Open()
+                                objCmd.ExecuteNonQuery()
+                                conSQL.Close()
                             End If
                             MsgBox(strStartMenu & " " & strString, MsgBoxStyle.OkOnly)
 
@@ -780,7 +794,6 @@ Public Class ClsTAN
     End Function
     Public Function procSubmit16A(ByVal txtTanNo As TextBox, ByVal txtUserName As TextBox, ByVal txtPwd As TextBox, ByVal lblPlsWait As Label, ByVal frmName As Form, ByVal txtPRN As TextBox, ByVal txtFormNo As TextBox, ByVal txtQuarter As TextBox, ByVal txtBsrCode As TextBox, ByVal cmbChallnSrno As String, ByVal txtDateofDeposit As TextBox, ByVal txtChallamt As TextBox, ByVal txtPan1 As TextBox, ByVal txtPan2 As TextBox, ByVal txtPan3 As TextBox, ByVal txtDedAmt1 As TextBox, ByVal txtDedAmt2 As TextBox, ByVal txtDedAmt3 As TextBox, ByVal strStartMenu As String, ByVal strEndMenu As String, ByVal strYear As String, ByVal intType As Integer) As Boolean
         frmName.Cursor = Cursors.WaitCursor
-        Dim strSQL As String = ""
         Dim pIE1 As New WebBrowser
         Dim pIEdoc As MSHTML.HTMLDocument
         Dim blnLogin As Boolean
@@ -988,25 +1001,26 @@ Public Class ClsTAN
                                 MsgBox("Your Session Has Expired.Please Login Again.", MsgBoxStyle.Critical)
                                 Exit Try
                             End If
-                            If Val(strString) > 0 Then
-                                If UCase(strDBType) = "ACCESS" Then
-                                    strSQL = "#"
-                                Else
-                                    strSQL = "'"
-                                End If
-                            End If
                             Dim strInsert As String = "insert into RequestDetail(RequestType,FormNo,Quarter,RequestNo1,RequestDt) " & _
-                                     "Values(" & intType & ",@FormNo,@Quarter,@RequestNo1," & strSQL & "" & FormatDateTime(Date.Now, DateFormat.GeneralDate) & "" & strSQL & ")"
+                                     "Values(" & intType & ",@FormNo,@Quarter,@RequestNo1,@RequestDt)"
                             If UCase(strDBType) = "ACCESS" Then
                                 Dim objCmd As New OleDbCommand(strInsert, ConAccess)
                                 objCmd.Parameters.AddWithValue("@FormNo", txtFormNo.Text)
                                 objCmd.Parameters.AddWithValue("@Quarter", txtQuarter.Text)
                                 objCmd.Parameters.AddWithValue("@RequestNo1", strString)
+                                objCmd.Parameters.AddWithValue("@RequestDt", Date.Now)
                                 ConAccess.Open()
                                 objCmd.ExecuteNonQuery()
                                 ConAccess.Close()
                             Else
                                 Dim objCmd As New SqlCommand(strInsert, conSQL)
+                                objCmd.Parameters.AddWithValue("@FormNo", txtFormNo.Text)
+                                objCmd.Parameters.AddWithValue("@Quarter", txtQuarter.Text)
+                                objCmd.Parameters.AddWithValue("@RequestNo1", strString)
+                                objCmd.Parameters.AddWithValue("@RequestDt", Date.Now)
+                                conSQL.Open()
+                                objCmd.ExecuteNonQuery()
+                                conSQL.Close()
                             End If
                             MsgBox(strStartMenu & " " & strString, MsgBoxStyle.OkOnly)
 

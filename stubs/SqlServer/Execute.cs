@@ -147,7 +147,9 @@ namespace SqlServerStandIn
                 }
                 catch (Exception e)
                 {
-                    var err = e as SqlError ?? new SqlError(50000, 16, Regex.Replace(e.Message, @"^SQLite error\s+|\s+", m => m.Index == 0 ? "" : " ").Trim());
+                    Match exists = Regex.Match(e.Message, @"table (\w+) already exists");
+                    var err = e as SqlError ?? (exists.Success ? new SqlError(2714, 16, "There is already an object named '" + exists.Groups[1].Value + "' in the database.")
+                        : new SqlError(50000, 16, Regex.Replace(e.Message, @"^SQLite error\s+|\s+", m => m.Index == 0 ? "" : " ").Trim()));
                     Log("error " + err.Number + ": " + err.Message);
                     Error(err);
                     Done(token, 0x03, 0, 0);

@@ -70,6 +70,22 @@ Module Stands
         Return New TextBox With {.Text = text}
     End Function
 
+    ''' <summary>Makes a database on the SQL Server stand-in and runs the statements in it.</summary>
+    Public Sub MakeSqlDb(name As String, ParamArray statements As String())
+        StartSqlServer()
+        Dim login As String = "user id=sa;Password=Sql#Pwd1;data source=127.0.0.1," & SqlPort & ";initial catalog="
+        Using master As New SqlClient.SqlConnection(login & "master")
+            master.Open()
+            Call New SqlClient.SqlCommand("create database " & name, master).ExecuteNonQuery()
+        End Using
+        Using con As New SqlClient.SqlConnection(login & name)
+            con.Open()
+            For Each statement As String In statements
+                Call New SqlClient.SqlCommand(statement, con).ExecuteNonQuery()
+            Next
+        End Using
+    End Sub
+
     ''' <summary>The tables that ClsTAN's challan queries read: challan 1 has three deductees.</summary>
     Public ReadOnly ChallanTables As String() = {
         "create table challan(Challan Text(10), period Text(10), BSRCode Text(7), chlndt Datetime, amtpaid number, Quarter Text(2))",
