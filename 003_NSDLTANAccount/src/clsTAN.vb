@@ -741,6 +741,7 @@ Public Class ClsTAN
                                 objCmd.ExecuteNonQuery()
                                 conSQL.Close()
                             End If
+                            blnLogin = Val(strString) > 0
                             MsgBox(strStartMenu & " " & strString, MsgBoxStyle.OkOnly)
 
                             ctr = InStr(1, strHtmlVal, "/Log-Off.do?ID=") + 15
@@ -1022,6 +1023,7 @@ Public Class ClsTAN
                                 objCmd.ExecuteNonQuery()
                                 conSQL.Close()
                             End If
+                            blnLogin = Val(strString) > 0
                             MsgBox(strStartMenu & " " & strString, MsgBoxStyle.OkOnly)
 
                             ctr = InStr(1, strHtmlVal, "/Log-Off.do?ID=") + 15
