@@ -88,6 +88,8 @@ Public Class ClsTAN
                 strLs = System.Text.Encoding.ASCII.GetString(postArray)
                 client.Dispose()
             Catch ex As Exception
+                client.Dispose()
+                ErrHandler(ex)
             End Try
 
             aTan = Split(strLs, "^")
@@ -344,8 +346,7 @@ Public Class ClsTAN
                 ConAccess.Open()
                 Dim dr As OleDbDataReader
                 dr = objcmd.ExecuteReader
-                dr.Read()
-                GetPRN = dr(0).ToString
+                If dr.Read() Then GetPRN = dr(0).ToString
                 ConAccess.Close()
             Else
                 Dim strSQL As String = "select RRRNo from etdstotals where Quarter=@Quarter and FormNo=@FormNo"
@@ -356,12 +357,11 @@ Public Class ClsTAN
                 conSQL.Open()
                 Dim dr As SqlDataReader
                 dr = objcmd.ExecuteReader
-                dr.Read()
-                GetPRN = dr(0).ToString
+                If dr.Read() Then GetPRN = dr(0).ToString
                 conSQL.Close()
             End If
         Catch ex As Exception
-
+            ErrHandler(ex)
         End Try
     End Function
 
