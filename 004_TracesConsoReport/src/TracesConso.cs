@@ -37,8 +37,8 @@ namespace TracesConsoReport
         }
 
         /// <summary>
-        /// Runs the whole export at load time, then closes the form. Every error is caught here, so
-        /// a failure shuts the form without any message.
+        /// Runs the whole export at load time, then closes the form. Every error is caught here and
+        /// shown to the user before the form closes.
         /// </summary>
         private void Form1_Load(object sender, EventArgs e)
         {
@@ -62,7 +62,7 @@ namespace TracesConsoReport
                 // The argument is '~'-separated: [0] database type, [1] database name, [2] server,
                 // [3] authentication, [4] user id, [5] password, [6] financial year, [7] TAN, [8]
                 // application name. With fewer than nine fields this line throws and the catch
-                // closes the form.
+                // shows the error and closes the form.
                 AppName = ArrOpenConn[8];
                 strDBType = ArrOpenConn[0];
                 strFinYear = ArrOpenConn[6];
@@ -135,6 +135,7 @@ namespace TracesConsoReport
             catch (Exception ex)
             {
                 frm.Close();
+                MessageBox.Show(ex.Message, "TracesConsoReport", MessageBoxButtons.OK, MessageBoxIcon.Error);
                 this.Close();
                 return;
             }
@@ -558,7 +559,8 @@ namespace TracesConsoReport
                                 AppFound = true;
                             }
                             // Kill throws if the process has already exited or access is denied.
-                            // The exception propagates to Form1_Load, whose catch closes the form.
+                            // The exception propagates to Form1_Load, whose catch shows it and closes
+                            // the form.
                             myProc.Kill();
                         }
                 }

@@ -101,11 +101,13 @@ namespace CsTests
         }
 
         [Fact]
-        public void WithoutTemplateOrArgumentItOnlyTellsTheUser()
+        public void WithoutTemplateOrArgumentOrOnAFailureItOnlyTellsTheUser()
         {
             string dir = Stands.CopyProgram("004_TracesConsoReport", "refused");
             Stands.MakeAccessDb(Path.Combine(dir, "TDS.mdb"), "create table eTdsTotals(Quarter Text(2), FormNo Text(5), RRRNo Text(15), RRRDate Datetime)");
             Assert.True(Stands.RunUntilMessage(Path.Combine(dir, "TracesConsoReport.exe"), "", Caption));
+            Stands.MakeAccessDb(Path.Combine(dir, "EMPTY.mdb"));
+            Assert.True(Stands.RunUntilMessage(Path.Combine(dir, "TracesConsoReport.exe"), "\"ACCESS~EMPTY.mdb~~~~~2024-25~MUMA12345B~tds\"", Caption));
             File.Delete(Path.Combine(dir, "TemplateTracesConso.xls"));
             Assert.True(Stands.RunUntilMessage(Path.Combine(dir, "TracesConsoReport.exe"), "\"ACCESS~TDS.mdb~~~~~2024-25~MUMA12345B~tds\"", Caption));
             Assert.Empty(Directory.GetFiles(dir, "*.xls"));
