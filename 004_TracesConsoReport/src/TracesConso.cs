@@ -285,6 +285,11 @@ namespace TracesConsoReport
                         }
                     }
                 }
+                // With only blank keys the IN list holds one empty key, so the lookup still runs.
+                if (challanno == "")
+                {
+                    challanno = "''";
+                }
                 if (strDBType.ToUpper() == "ACCESS")
                 {
                     // Counts TRAN rows per challan and keeps the highest count. For example,
@@ -487,7 +492,9 @@ namespace TracesConsoReport
                 // save and close workbook
                 workbook.Save();
 
-                // cmdOpen_Click looks for this same file name.
+                // cmdOpen_Click looks for this same file name. After Save there are no changes for
+                // Close to save, so the copy is written first.
+                workbook.SaveCopyAs(Application.StartupPath + "\\\\" + "TracesConsoExported.xls");
                 workbook.Close(true, Application.StartupPath + "\\\\" + "TracesConsoExported.xls");
             }
             catch

@@ -40,19 +40,29 @@ namespace Microsoft.Office.Interop.Excel
             {
                 book = new HSSFWorkbook(fs);
             }
-            Worksheets = new Sheets(book);
+            Worksheets = new Sheets(book, this);
         }
 
         public Sheets Worksheets { get; }
 
+        // Whether a cell was written since the workbook was opened or saved.
+        internal bool Changed { get; set; }
+
         public void Save()
         {
             Write(path);
+            Changed = false;
         }
 
+        public void SaveCopyAs(object Filename)
+        {
+            Write(MapPath((string)Filename));
+        }
+
+        // As Excel: with no changes since the last open or save, nothing is saved.
         public void Close(object SaveChanges, object Filename)
         {
-            if (SaveChanges is bool save && save)
+            if (SaveChanges is bool save && save && Changed)
             {
                 Write(Filename is string name ? MapPath(name) : path);
             }
@@ -81,10 +91,12 @@ namespace Microsoft.Office.Interop.Excel
     public class Sheets
     {
         private readonly HSSFWorkbook book;
+        private readonly Workbook owner;
 
-        internal Sheets(HSSFWorkbook book)
+        internal Sheets(HSSFWorkbook book, Workbook owner)
         {
             this.book = book;
+            this.owner = owner;
         }
 
         public object this[object Index]
@@ -96,16 +108,16 @@ namespace Microsoft.Office.Interop.Excel
                 {
                     throw new COMException("Invalid index. (Exception from HRESULT: 0x8002000B (DISP_E_BADINDEX))", unchecked((int)0x8002000B));
                 }
-                return new Worksheet(book.GetSheetAt(n - 1));
+                return new Worksheet(book.GetSheetAt(n - 1), owner);
             }
         }
     }
 
     public class Worksheet
     {
-        internal Worksheet(ISheet sheet)
+        internal Worksheet(ISheet sheet, Workbook owner)
         {
-            Cells = new Range(sheet);
+            Cells = new Range(sheet, owner);
         }
 
         public Range Cells { get; }
@@ -114,10 +126,12 @@ namespace Microsoft.Office.Interop.Excel
     public class Range
     {
         private readonly ISheet sheet;
+        private readonly Workbook owner;
 
-        internal Range(ISheet sheet)
+        internal Range(ISheet sheet, Workbook owner)
         {
             this.sheet = sheet;
+            this.owner = owner;
         }
 
         // Row from 1; column a letter ("A", "AB") or a number from 1.
@@ -139,6 +153,7 @@ namespace Microsoft.Office.Interop.Excel
                 }
                 IRow row = sheet.GetRow(RowIndex - 1) ?? sheet.CreateRow(RowIndex - 1);
                 ICell cell = row.GetCell(col - 1) ?? row.CreateCell(col - 1);
+                owner.Changed = true;
                 switch (value)
                 {
                     case null:
