@@ -1,7 +1,7 @@
 Imports VB = Microsoft.VisualBasic
 Public Class frmAutoClick
     Inherits System.Windows.Forms.Form
-    Dim pIE1 As WebBrowser
+    Dim WithEvents pIE1 As WebBrowser
     Dim pIEdoc As mshtml.HTMLDocument
     Dim PageLoaded As Boolean
 
@@ -62,9 +62,11 @@ Err_ClickLink:
             ' sets the pIEdoc document object with the current document object in the browser (IEControl)
             pIEdoc = pIE1.Document.DomDocument
 
+            ' Cleared before the click, so the fill step waits for the page that the click loads,
+            ' not the "Done" that the status still shows for this one.
+            PageLoaded = False
             Call ClickLink(pIEdoc, "CHALLAN NO./ITNS 281")
-            ' Stop this timer before starting the fill timer, so the link is clicked only once and
-            ' the fill step waits for the next "Done".
+            ' Stop this timer before starting the fill timer, so the link is clicked only once.
             tmrLoad.Enabled = False
             TmrFillDetails.Enabled = True
         End If
@@ -191,7 +193,7 @@ Err_GetSelectedIndex:
     Private Sub TmrFillDetails_Tick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles TmrFillDetails.Tick
         On Error GoTo Err_TmrFillDetails_Timer
 
-        If VB.Left(pIE1.StatusText, 4) = "Done" Then
+        If PageLoaded And VB.Left(pIE1.StatusText, 4) = "Done" Then
             ' sets the pIEdoc document object with the current document object in the browser (IEControl)
             pIEdoc = pIE1.Document.DomDocument
 
@@ -205,6 +207,10 @@ Err_TmrFillDetails_Timer:
         TmrFillDetails.Enabled = False
     End Sub
 
+
+    Private Sub pIE1_DocumentCompleted(ByVal sender As Object, ByVal e As WebBrowserDocumentCompletedEventArgs) Handles pIE1.DocumentCompleted
+        PageLoaded = True
+    End Sub
 
     Private Sub frmAutoClick_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
     End Sub
