@@ -52,6 +52,9 @@ Private Sub AutoClick()
             ' never see a completed page.
             pIE1 = WebBrowser1
             pIE1.Name = "pIE1"
+            ' Each flag is cleared before its navigation, so a load that completes during the
+            ' DoEvents after it still ends the wait.
+            blnComplete = False
             pIE1.Navigate(New Uri(If(System.Configuration.ConfigurationManager.AppSettings("EPaymentPortal"), "https://onlineservices.tin.egov-nsdl.com") & "/etaxnew/tdsnontds.jsp"))
             pIE1.Height = Me.Height
             pIE1.Width = Me.Width
@@ -59,7 +62,6 @@ Private Sub AutoClick()
             pIE1.BringToFront()
             pIE1.Visible = True
             System.Windows.Forms.Application.DoEvents()
-            blnComplete = False
             ' Pumps messages until DocumentCompleted sets blnComplete; there is no timeout, so the
             ' form stays in this loop until a load finishes.
             While Not blnComplete
@@ -67,9 +69,9 @@ Private Sub AutoClick()
             End While
             ' Runs the portal page's own sendRequest script with argument 281 and then waits again
             ' for the page that it loads.
+            blnComplete = False
             pIE1.Navigate("javascript:sendRequest(281);")
             System.Windows.Forms.Application.DoEvents()
-            blnComplete = False
             While Not blnComplete
                 System.Windows.Forms.Application.DoEvents()
             End While
