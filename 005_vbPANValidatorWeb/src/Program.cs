@@ -69,11 +69,12 @@ namespace vbPANValidatorWeb
             }
             finally
             {
-                // With any other argument count Main returned before the connections were created.
+                // With any other argument count, or when the form could not be made, Main left the
+                // try before the connections were created.
                 if (args.Length == 1)
                 {
-                    conRead.Close();
-                    conInsert.Close();
+                    conRead?.Close();
+                    conInsert?.Close();
                 }
             }
         }

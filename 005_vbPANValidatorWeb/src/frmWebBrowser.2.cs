@@ -12,7 +12,7 @@ namespace vbPANValidatorWeb
         {
             try
             {
-                Ping myPing = new Ping();
+                using Ping myPing = new Ping();
                 string host = System.Configuration.ConfigurationManager.AppSettings["InternetCheckHost"] ?? "www.google.com";
                 int timeOut = 5000;
                 PingReply reply = null;
