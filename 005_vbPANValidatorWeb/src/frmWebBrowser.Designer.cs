@@ -15,8 +15,7 @@ namespace vbPANValidatorWeb
                 using Ping myPing = new Ping();
                 string host = System.Configuration.ConfigurationManager.AppSettings["InternetCheckHost"] ?? "www.google.com";
                 int timeOut = 5000;
-                PingReply reply = null;
-                reply = myPing.Send(host, timeOut);
+                PingReply reply = myPing.Send(host, timeOut);
                 if (reply.Status == IPStatus.Success)
                     return true;
                 else
