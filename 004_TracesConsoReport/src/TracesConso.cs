@@ -21,7 +21,7 @@ namespace TracesConsoReport
         string strFinYear = "";
         string strTan = "";
         string strExportedFileName = "";
-        string strDbName = "";
+        string strTcsDb = "";
         public TracesConso()
         {
             InitializeComponent();
@@ -71,11 +71,11 @@ namespace TracesConsoReport
                 // below.
                 if (ArrOpenConn[1].Contains("TCSD"))
                 {
-                    strDbName = "Y";
+                    strTcsDb = "Y";
                 }
                 else
                 {
-                    strDbName = "N";
+                    strTcsDb = "N";
                 }
                 // Splits the same string again; arr matches ArrOpenConn field for field.
                 string[] arr = strOpConn.Split(new char[] { '~' });
@@ -102,7 +102,7 @@ namespace TracesConsoReport
                 DataSet ds = new DataSet();
 
                 ds = DsConn(strDBType, strQuery);
-                if (strDbName == "Y")
+                if (strTcsDb == "Y")
                 {
                     strExportedFileName = strTan + "_" + strFinYear + "_TCS_TracesConso.xls";
                 }
