@@ -51,8 +51,8 @@ namespace TracesConsoReport
                 if (Environment.GetCommandLineArgs().Length > 1)
                 {
                     frm.Show();
-                    strOpConn = Environment.GetCommandLineArgs()[1].ToString();
-                    ArrOpenConn = Environment.GetCommandLineArgs()[1].ToString().Split(new Char[] { '~' });
+                    strOpConn = Environment.GetCommandLineArgs()[1];
+                    ArrOpenConn = Environment.GetCommandLineArgs()[1].Split(new Char[] { '~' });
                 }
                 else
                 {
