@@ -14,8 +14,7 @@ Public Class frmePayment
         Dim tncode() As String
 
         If Microsoft.VisualBasic.Command <> "" Then
-            ReDim tncode(-1)
-            tncode = Microsoft.VisualBasic.Command.Split(Chr(126))
+            tncode = Microsoft.VisualBasic.Command.Split("~"c)
 
             ' The command line must hold exactly 15 fields separated by "~"; with any other count
             ' nothing is filled and the portal is never opened.
