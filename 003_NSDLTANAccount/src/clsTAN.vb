@@ -183,25 +183,25 @@ Public Class ClsTAN
         Dim ds As New DataSet
         Dim ctr As Long = 0
         If UCase(strDBType) = "ACCESS" Then
-            Dim strSQL As New OleDbDataAdapter("select distinct challan.Challan as ChallanSrNo,(tran.period) as challan,BSRCode,challan.chlndt as DateofDeposit,challan.amtpaid as ChallanAmt,payee.pan1,tran.tdsamt " & _
+            Dim da As New OleDbDataAdapter("select distinct challan.Challan as ChallanSrNo,(tran.period) as challan,BSRCode,challan.chlndt as DateofDeposit,challan.amtpaid as ChallanAmt,payee.pan1,tran.tdsamt " & _
                                                 " From challan,tran,payee " & _
                                                 " where challan.Challan =@Challan and challan.period=tran.period and tran.glcd = payee.glcd and challan.period is not null and challan.amtpaid >=3 and " & _
                                                 " (challan.Quarter =@Quarter or @QuarterAll ='Y')", ConAccess)
-            strSQL.SelectCommand.Parameters.AddWithValue("@Challan", ctrlName.Text.ToString)
-            strSQL.SelectCommand.Parameters.AddWithValue("@Quarter", strQuarter)
-            strSQL.SelectCommand.Parameters.AddWithValue("@QuarterAll", strQuarter)
-            strSQL.Fill(ds)
+            da.SelectCommand.Parameters.AddWithValue("@Challan", ctrlName.Text.ToString)
+            da.SelectCommand.Parameters.AddWithValue("@Quarter", strQuarter)
+            da.SelectCommand.Parameters.AddWithValue("@QuarterAll", strQuarter)
+            da.Fill(ds)
         Else
 
-            Dim strSQL As New SqlDataAdapter("select distinct challan.Challan as ChallanSrNo,(tran.period) as challan,BSRCode,challan.chlndt as DateofDeposit,challan.amtpaid as ChallanAmt,payee.pan1,tran.tdsamt " & _
+            Dim da As New SqlDataAdapter("select distinct challan.Challan as ChallanSrNo,(tran.period) as challan,BSRCode,challan.chlndt as DateofDeposit,challan.amtpaid as ChallanAmt,payee.pan1,tran.tdsamt " & _
                                                 " From challan,tran,payee " & _
                                                 " where challan.Challan =@Challan and challan.period=tran.period and tran.glcd = payee.glcd and challan.period is not null and challan.amtpaid >= 3 and " & _
                                                 " (challan.Quarter =@Quarter or @QuarterAll ='Y')", conSQL)
-            strSQL.SelectCommand.Parameters.AddWithValue("@Challan", ctrlName.Text.ToString)
-            strSQL.SelectCommand.Parameters.AddWithValue("@Quarter", strQuarter)
-            strSQL.SelectCommand.Parameters.AddWithValue("@QuarterAll", strQuarter)
+            da.SelectCommand.Parameters.AddWithValue("@Challan", ctrlName.Text.ToString)
+            da.SelectCommand.Parameters.AddWithValue("@Quarter", strQuarter)
+            da.SelectCommand.Parameters.AddWithValue("@QuarterAll", strQuarter)
 
-            strSQL.Fill(ds)
+            da.Fill(ds)
         End If
 
         'Clear Details
@@ -372,12 +372,12 @@ Public Class ClsTAN
             Dim ctr As Long = 0
             If UCase(strConn) = "ACCESS" Then
 
-                Dim strSQL As New OleDbDataAdapter("select Tan from Parameter", ConAccess)
-                strSQL.Fill(ds)
+                Dim da As New OleDbDataAdapter("select Tan from Parameter", ConAccess)
+                da.Fill(ds)
             Else
 
-                Dim strSQL As New SqlDataAdapter("select Tan from Parameter", conSQL)
-                strSQL.Fill(ds)
+                Dim da As New SqlDataAdapter("select Tan from Parameter", conSQL)
+                da.Fill(ds)
             End If
             procSetTanNo = ds.Tables(0).Rows(0).Item(0).ToString
 
