@@ -78,13 +78,13 @@ Public Class ClsTAN
             Dim aTan As Object
             Dim client As New WebClient()
             Dim postReqs As String
-            Dim postData As String = TinPortal() & "/TIN/checkTan.do?"
+            Dim postUrl As String = TinPortal() & "/TIN/checkTan.do?"
             postReqs = ("TAN=" + strTAN)
             strLs = ""
             Try
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
                 Dim byteData As Byte() = System.Text.Encoding.ASCII.GetBytes(postReqs)
-                Dim postArray As Byte() = client.UploadData(postData, "POST", byteData)
+                Dim postArray As Byte() = client.UploadData(postUrl, "POST", byteData)
                 strLs = System.Text.Encoding.ASCII.GetString(postArray)
                 client.Dispose()
             Catch ex As Exception
