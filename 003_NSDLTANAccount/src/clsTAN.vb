@@ -38,12 +38,12 @@ Public Class ClsTAN
         Dim objHash As SHA512Managed = New SHA512Managed
 
         HashValue = objHash.ComputeHash(bteIn)
-        Dim strKey(31) As Byte
+        Dim bteKey(31) As Byte
 
         For i = 0 To 31 Step 1
-            strKey(i) = HashValue(i)
+            bteKey(i) = HashValue(i)
         Next
-        Return strKey
+        Return bteKey
     End Function
     Private Function CreateIV(ByVal strPassword As String) As Byte()
         Dim chIn() As Char = strPassword.ToCharArray()
