@@ -474,8 +474,8 @@ Public Class ClsTAN
                                 blnLogin = True
 
                                 ctr = InStr(1, pIEdoc.documentElement.outerHTML, "/Log-Off.do?ID=") + 15
-                                Dim strLogOff As Long = InStr(ctr, pIEdoc.documentElement.outerHTML, "','")
-                                Dim strLogOffCode As String = Mid(pIEdoc.documentElement.outerHTML, ctr, strLogOff - ctr)
+                                Dim lngLogOffEnd As Long = InStr(ctr, pIEdoc.documentElement.outerHTML, "','")
+                                Dim strLogOffCode As String = Mid(pIEdoc.documentElement.outerHTML, ctr, lngLogOffEnd - ctr)
                                 If IsNumeric(strLogOffCode) Then
                                     pIE1.Navigate(TinPortal() & "/TIN/Log-Off.do?ID=" & strLogOffCode)
                                     Application.DoEvents()
@@ -568,7 +568,7 @@ Public Class ClsTAN
                             strHtmlVal = ""
                             Dim strString As String = ""
                             Dim ctr As Integer = InStr(1, pIEdoc.documentElement.outerHTML, strStartMenu & "','/CommonKYC.do?ID=") + (Len(strStartMenu) + Len("','/CommonKYC.do?ID="))
-                            Dim strMenu As Long = InStr(ctr, pIEdoc.documentElement.outerHTML, strEndMenu)
+                            Dim lngEnd As Long = InStr(ctr, pIEdoc.documentElement.outerHTML, strEndMenu)
                             If InStr(1, pIEdoc.documentElement.outerHTML, "Invalid User ID Or Password") > 0 Then
                                 MsgBox("Invalid User ID Or Password.", MsgBoxStyle.Critical)
                                 txtUserName.Text = ""
@@ -588,7 +588,7 @@ Public Class ClsTAN
                             'Select Quarterly Statement For Submission Menu
                             '============================================================================================
 
-                            strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
+                            strString = Mid(pIEdoc.documentElement.outerHTML, ctr, lngEnd - ctr)
                             'End Quarterly Statement for submission menu
                             '==============================
                             pIE1.Navigate(TinPortal() & "/TIN/CommonKYC.do?ID=" & strString & strEndMenu, False)
@@ -681,8 +681,8 @@ Public Class ClsTAN
 
 
                             ctr = InStr(1, pIEdoc.documentElement.outerHTML, " file has been generated successfully vide reference no. ") + 57
-                            strMenu = InStr(ctr, UCase(pIEdoc.documentElement.outerHTML), UCase(".<br>"))
-                            strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
+                            lngEnd = InStr(ctr, UCase(pIEdoc.documentElement.outerHTML), UCase(".<br>"))
+                            strString = Mid(pIEdoc.documentElement.outerHTML, ctr, lngEnd - ctr)
                             If ctr = 0 Or ctr = 57 Then
                                 pfrm = FormIndex(pIEdoc, "commonKYCRequestForm", pfrm)
                                 For pFldReq As Object = 0 To pIEdoc.forms.item(pfrm).length - 1
@@ -701,8 +701,8 @@ Public Class ClsTAN
                                 Next
                                 pIEdoc = pIE1.Document.DomDocument
                                 ctr = InStr(1, pIEdoc.documentElement.outerHTML, " has been generated successfully vide reference no. ") + 52
-                                strMenu = InStr(ctr, pIEdoc.documentElement.outerHTML, ".")
-                                strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
+                                lngEnd = InStr(ctr, pIEdoc.documentElement.outerHTML, ".")
+                                strString = Mid(pIEdoc.documentElement.outerHTML, ctr, lngEnd - ctr)
                             End If
 
                             If InStr(1, pIEdoc.documentElement.outerHTML, "Invalid User ID Or Password") > 0 Then
@@ -745,8 +745,8 @@ Public Class ClsTAN
                             MsgBox(strStartMenu & " " & strString, MsgBoxStyle.OkOnly)
 
                             ctr = InStr(1, strHtmlVal, "/Log-Off.do?ID=") + 15
-                            strMenu = InStr(ctr, strHtmlVal, "','")
-                            strString = Mid(strHtmlVal, ctr, strMenu - ctr)
+                            lngEnd = InStr(ctr, strHtmlVal, "','")
+                            strString = Mid(strHtmlVal, ctr, lngEnd - ctr)
                             If IsNumeric(strString) Then
                                 pIE1.Navigate(TinPortal() & "/TIN/Log-Off.do?ID=" & strString)
                                 Do Until DocComplete = True
@@ -849,7 +849,7 @@ Public Class ClsTAN
                             strHtmlVal = ""
                             Dim strString As String = ""
                             Dim ctr As Integer = InStr(1, pIEdoc.documentElement.outerHTML, strStartMenu & "','/CommonKYC.do?ID=") + (Len(strStartMenu) + Len("','/CommonKYC.do?ID="))
-                            Dim strMenu As Long = InStr(ctr, pIEdoc.documentElement.outerHTML, strEndMenu)
+                            Dim lngEnd As Long = InStr(ctr, pIEdoc.documentElement.outerHTML, strEndMenu)
                             If InStr(1, pIEdoc.documentElement.outerHTML, "Invalid User ID Or Password") > 0 Then
                                 MsgBox("Invalid User ID Or Password.", MsgBoxStyle.Critical)
                                 txtUserName.Text = ""
@@ -869,7 +869,7 @@ Public Class ClsTAN
                             'Select Quarterly Statement For Submission Menu
                             '============================================================================================
 
-                            strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
+                            strString = Mid(pIEdoc.documentElement.outerHTML, ctr, lngEnd - ctr)
                             'End Quarterly Statement for submission menu
                             '==============================
                             pIE1.Navigate(TinPortal() & "/TIN/CommonKYC.do?ID=" & strString & strEndMenu, False)
@@ -963,8 +963,8 @@ Public Class ClsTAN
 
 
                             ctr = InStr(1, pIEdoc.documentElement.outerHTML, " file has been generated successfully vide reference no. ") + 57
-                            strMenu = InStr(ctr, UCase(pIEdoc.documentElement.outerHTML), UCase(".<br>"))
-                            strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
+                            lngEnd = InStr(ctr, UCase(pIEdoc.documentElement.outerHTML), UCase(".<br>"))
+                            strString = Mid(pIEdoc.documentElement.outerHTML, ctr, lngEnd - ctr)
                             If ctr = 0 Or ctr = 57 Then
                                 pfrm = FormIndex(pIEdoc, "commonKYCRequestForm", pfrm)
                                 For pFldReq As Object = 0 To pIEdoc.forms.item(pfrm).length - 1
@@ -983,8 +983,8 @@ Public Class ClsTAN
                                 Next
                                 pIEdoc = pIE1.Document.DomDocument
                                 ctr = InStr(1, pIEdoc.documentElement.outerHTML, " has been generated successfully vide reference no. ") + 52
-                                strMenu = InStr(ctr, pIEdoc.documentElement.outerHTML, ".")
-                                strString = Mid(pIEdoc.documentElement.outerHTML, ctr, strMenu - ctr)
+                                lngEnd = InStr(ctr, pIEdoc.documentElement.outerHTML, ".")
+                                strString = Mid(pIEdoc.documentElement.outerHTML, ctr, lngEnd - ctr)
                             End If
 
                             If InStr(1, pIEdoc.documentElement.outerHTML, "Invalid User ID Or Password") > 0 Then
@@ -1027,8 +1027,8 @@ Public Class ClsTAN
                             MsgBox(strStartMenu & " " & strString, MsgBoxStyle.OkOnly)
 
                             ctr = InStr(1, strHtmlVal, "/Log-Off.do?ID=") + 15
-                            strMenu = InStr(ctr, strHtmlVal, "','")
-                            strString = Mid(strHtmlVal, ctr, strMenu - ctr)
+                            lngEnd = InStr(ctr, strHtmlVal, "','")
+                            strString = Mid(strHtmlVal, ctr, lngEnd - ctr)
                             If IsNumeric(strString) Then
                                 pIE1.Navigate(TinPortal() & "/TIN/Log-Off.do?ID=" & strString)
                                 Do Until DocComplete = True
