@@ -187,7 +187,7 @@ Public Class ClsTAN
                                                 " From challan,tran,payee " & _
                                                 " where challan.Challan =@Challan and challan.period=tran.period and tran.glcd = payee.glcd and challan.period is not null and challan.amtpaid >=3 and " & _
                                                 " (challan.Quarter =@Quarter or @QuarterAll ='Y')", ConAccess)
-            da.SelectCommand.Parameters.AddWithValue("@Challan", ctrlName.Text.ToString)
+            da.SelectCommand.Parameters.AddWithValue("@Challan", ctrlName.Text)
             da.SelectCommand.Parameters.AddWithValue("@Quarter", strQuarter)
             da.SelectCommand.Parameters.AddWithValue("@QuarterAll", strQuarter)
             da.Fill(ds)
@@ -197,7 +197,7 @@ Public Class ClsTAN
                                                 " From challan,tran,payee " & _
                                                 " where challan.Challan =@Challan and challan.period=tran.period and tran.glcd = payee.glcd and challan.period is not null and challan.amtpaid >= 3 and " & _
                                                 " (challan.Quarter =@Quarter or @QuarterAll ='Y')", conSQL)
-            da.SelectCommand.Parameters.AddWithValue("@Challan", ctrlName.Text.ToString)
+            da.SelectCommand.Parameters.AddWithValue("@Challan", ctrlName.Text)
             da.SelectCommand.Parameters.AddWithValue("@Quarter", strQuarter)
             da.SelectCommand.Parameters.AddWithValue("@QuarterAll", strQuarter)
 
