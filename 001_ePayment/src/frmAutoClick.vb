@@ -54,7 +54,7 @@ Err_ClickLink:
     End Sub
 
     Private Sub tmrLoad_Tick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles tmrLoad.Tick
-        On Error GoTo Err_Timer1_Timer
+        On Error GoTo Err_tmrLoad_Timer
 
         ' StatusText beginning with "Done" is taken as the sign that the page has finished
         ' loading; until then the timer just ticks again.
@@ -72,7 +72,7 @@ Err_ClickLink:
         End If
 
         Exit Sub
-Err_Timer1_Timer:
+Err_tmrLoad_Timer:
         MsgBox(Err.Description)
         ' Stop the timer on error so the same message box is not shown on every tick.
         tmrLoad.Enabled = False
